@@ -9,6 +9,14 @@ Module Global_Renamed
     Const SW_HIDE As Short = 0
     Const WM_CLOSE = &H10
 
+    Public Function Initialize(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
+        Return myFrmPrintPDF.InitializePDFs
+    End Function
+
+    Public Function StartPrinting(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
+        Return myFrmPrintPDF.StartPrintingPDFs
+    End Function
+
     Public Function FinishPrinting(ByVal myFrmPrintPDF As frmPrintPDF) As Boolean
         Return myFrmPrintPDF.FinishPrintingPDFs
     End Function
@@ -278,4 +286,21 @@ ErrHandler:
         SaveSetting(sAppDataFolder, m_section, "SavedTIFFilename", "Error")
 
     End Function
+
+    ' The print forms' PrintDocument: the request's name and the saved printer and page settings.
+    Public Function NewPrintDocument() As PrintDocument
+        NewPrintDocument = New PrintDocument
+        NewPrintDocument.DocumentName = m_friendlyName
+        NewPrintDocument.PrinterSettings = FetchPrinterSettings()
+        NewPrintDocument.DefaultPageSettings = FetchPageSettings()
+    End Function
+
+    ' Draws page iPage fitted to the margin bounds, keeping its proportions, and moves on to the next.
+    Public Sub DrawPageImage(ByVal e As PrintPageEventArgs, ByVal myImage As Image, ByRef iPage As Integer, ByVal iPageCount As Integer)
+        WriteToLog("DrawPageImage", "Printing page: " + CStr(iPage))
+        Dim dScale As Double = Math.Min(e.MarginBounds.Width / myImage.Width, e.MarginBounds.Height / myImage.Height)
+        e.Graphics.DrawImage(myImage, e.MarginBounds.X, e.MarginBounds.Y, CInt(myImage.Width * dScale), CInt(myImage.Height * dScale))
+        iPage += 1
+        e.HasMorePages = iPage < iPageCount
+    End Sub
 End Module
