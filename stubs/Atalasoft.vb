@@ -46,18 +46,18 @@ Namespace Global.Atalasoft.Imaging.Codec
             Dim myMemoryStream As New System.IO.MemoryStream
             If Append Then myMemoryStream.Write(myTiffData, 0, myTiffData.Length)
             myMemoryStream.Position = 0
-            Dim myTiff = BitMiracle.LibTiff.Classic.Tiff.ClientOpen("", IIf(Append, "a", "w"), myMemoryStream, New BitMiracle.LibTiff.Classic.TiffStream)
+            Dim myTiff = Tiff.ClientOpen("", IIf(Append, "a", "w"), myMemoryStream, New TiffStream)
             Dim myBitmap As Bitmap = image.ToBitmap
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.IMAGEWIDTH, myBitmap.Width)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.IMAGELENGTH, myBitmap.Height)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.SAMPLESPERPIXEL, 3)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.BITSPERSAMPLE, 8)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.PHOTOMETRIC, BitMiracle.LibTiff.Classic.Photometric.RGB)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.PLANARCONFIG, BitMiracle.LibTiff.Classic.PlanarConfig.CONTIG)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.COMPRESSION, BitMiracle.LibTiff.Classic.Compression.LZW)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.RESOLUTIONUNIT, BitMiracle.LibTiff.Classic.ResUnit.INCH)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.XRESOLUTION, myBitmap.HorizontalResolution)
-            myTiff.SetField(BitMiracle.LibTiff.Classic.TiffTag.YRESOLUTION, myBitmap.VerticalResolution)
+            myTiff.SetField(TiffTag.IMAGEWIDTH, myBitmap.Width)
+            myTiff.SetField(TiffTag.IMAGELENGTH, myBitmap.Height)
+            myTiff.SetField(TiffTag.SAMPLESPERPIXEL, 3)
+            myTiff.SetField(TiffTag.BITSPERSAMPLE, 8)
+            myTiff.SetField(TiffTag.PHOTOMETRIC, Photometric.RGB)
+            myTiff.SetField(TiffTag.PLANARCONFIG, PlanarConfig.CONTIG)
+            myTiff.SetField(TiffTag.COMPRESSION, Compression.LZW)
+            myTiff.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH)
+            myTiff.SetField(TiffTag.XRESOLUTION, myBitmap.HorizontalResolution)
+            myTiff.SetField(TiffTag.YRESOLUTION, myBitmap.VerticalResolution)
             ' A 24 bpp bitmap holds its rows as BGR; the TIFF takes RGB.
             Dim myBits = myBitmap.LockBits(New Rectangle(Point.Empty, myBitmap.Size), System.Drawing.Imaging.ImageLockMode.ReadOnly, System.Drawing.Imaging.PixelFormat.Format24bppRgb)
             Dim myRow(myBitmap.Width * 3 - 1) As Byte
