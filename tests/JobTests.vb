@@ -71,18 +71,19 @@ Public Class JobTests
     <Fact>
     Public Sub HtmlPrintsItsTextOnTheDefaultPrinter()
         Dim dStart As Date = Now
+        Dim sPdfFolder As String = IO.Directory.CreateDirectory(Environment.GetEnvironmentVariable("HOME") + "/PDF").FullName
         IO.File.WriteAllText(sFolder + "page.html", "<html><body><h1>Heading " + sSection + "</h1><p>Paragraph " + sSection + "</p></body></html>")
         Run(sFolder + "page.html")
         ' The CUPS-PDF printer writes the job into $HOME/PDF a moment later.
         For i As Integer = 1 To 60
             Threading.Thread.Sleep(1000)
-            For Each sPdf As String In IO.Directory.GetFiles(Environment.GetEnvironmentVariable("HOME") + "/PDF", "*.pdf")
+            For Each sPdf As String In IO.Directory.GetFiles(sPdfFolder, "*.pdf")
                 If IO.File.GetLastWriteTime(sPdf) < dStart Then Continue For
                 Dim myStart As New ProcessStartInfo("pdftotext", sPdf + " -") With {.UseShellExecute = False, .RedirectStandardOutput = True}
                 Dim sText As String = Process.Start(myStart).StandardOutput.ReadToEnd
                 If sText.Contains("Heading " + sSection) And sText.Contains("Paragraph " + sSection) Then Exit Sub
             Next
         Next
-        Assert.Fail("The printed text did not appear in " + Environment.GetEnvironmentVariable("HOME") + "/PDF")
+        Assert.Fail("The printed text did not appear in " + sPdfFolder)
     End Sub
 End Class
