@@ -25,8 +25,8 @@ Module Global_Renamed
         On Error GoTo ErrHandler
 
         ' The current profile name serves as the registry application name for the other settings
-        ' lookups; with no profile it is empty.
-        m_appTitle = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "")
+        ' lookups, defaulting to "ElnetoSoftware - Outlook" as in ConvertToTiff.
+        m_appTitle = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "ElnetoSoftware - Outlook")
 
         m_section = ""
         m_friendlyName = ""
@@ -160,10 +160,11 @@ ErrHandler:
         Dim psPageSettings As New System.Drawing.Printing.PageSettings
         Dim sFullPath As String
         Dim myXmlSerializer As New System.Xml.Serialization.XmlSerializer(psPageSettings.GetType)
+        Dim myStreamReader As System.IO.StreamReader = Nothing
         sFullPath = YSUtil_GetAppDataFolder() + "PageSettings.xml"
         iCurrentLine = 4
         If My.Computer.FileSystem.FileExists(sFullPath) = True Then
-            Dim myStreamReader As New System.IO.StreamReader(sFullPath)
+            myStreamReader = New System.IO.StreamReader(sFullPath)
             iCurrentLine = 6
             psPageSettings = TryCast(myXmlSerializer.Deserialize(myStreamReader), System.Drawing.Printing.PageSettings)
             myStreamReader.Close()
@@ -172,6 +173,7 @@ ErrHandler:
 
         Exit Function
 ErrHandler:
+        If Not myStreamReader Is Nothing Then myStreamReader.Close()
         YSUtil_MsgBox("Error occurred at line " + CStr(iCurrentLine) + ".  Reason: " + Err.Description, MsgBoxStyle.OkCancel, m_section + ".FetchPageSettings")
     End Function
 
@@ -283,6 +285,8 @@ ErrHandler:
 ErrHandler:
         YSUtil_MsgBox("Error occurred at line " + CStr(iCurrentLine) + ".  Reason: " + Err.Description, MsgBoxStyle.OkCancel, m_section + ".PrintHelperEx.ConvertToTiff")
         Err.Clear()
+        If Not myPDFStream Is Nothing Then myPDFStream.Close()
+        If Not myTiffStream Is Nothing Then myTiffStream.Close()
         SaveSetting(sAppDataFolder, m_section, "SavedTIFFilename", "Error")
 
     End Function
