@@ -60,7 +60,6 @@ Module Global_Renamed
 
         yyy = xmlDoc.GetElementsByTagName("FileToPrint")
         If Not yyy Is Nothing Then
-            Dim xmlNode As Xml.XmlNode = yyy.Item(0)
             m_fileName = yyy.Item(0).InnerText
             ' A value starting with "CDATA" loses its first six characters and its last one, e.g.
             ' "CDATA[C:\a.pdf]" (15 chars) gives Mid(s, 7, 8) = "C:\a.pdf".
