@@ -44,30 +44,30 @@ Module Global_Renamed
         xmlDoc.XmlResolver = Nothing
         xmlDoc.Load(strFileName)
 
-        Dim yyy As Xml.XmlNodeList = xmlDoc.GetElementsByTagName("Section")
+        Dim xmlNodes As Xml.XmlNodeList = xmlDoc.GetElementsByTagName("Section")
         ' Each of the four tags must be present: a missing tag makes Item(0) Nothing, reading
         ' InnerText raises, and Main ends in ErrHandler.
-        If Not yyy Is Nothing Then m_section = yyy.Item(0).InnerText
-        yyy = Nothing
+        If Not xmlNodes Is Nothing Then m_section = xmlNodes.Item(0).InnerText
+        xmlNodes = Nothing
 
-        yyy = xmlDoc.GetElementsByTagName("FriendlyName")
-        If Not yyy Is Nothing Then m_friendlyName = yyy.Item(0).InnerText
-        yyy = Nothing
+        xmlNodes = xmlDoc.GetElementsByTagName("FriendlyName")
+        If Not xmlNodes Is Nothing Then m_friendlyName = xmlNodes.Item(0).InnerText
+        xmlNodes = Nothing
 
-        yyy = xmlDoc.GetElementsByTagName("PrintStyle")
-        If Not yyy Is Nothing Then m_printStyle = yyy.Item(0).InnerText
-        yyy = Nothing
+        xmlNodes = xmlDoc.GetElementsByTagName("PrintStyle")
+        If Not xmlNodes Is Nothing Then m_printStyle = xmlNodes.Item(0).InnerText
+        xmlNodes = Nothing
 
-        yyy = xmlDoc.GetElementsByTagName("FileToPrint")
-        If Not yyy Is Nothing Then
-            m_fileName = yyy.Item(0).InnerText
+        xmlNodes = xmlDoc.GetElementsByTagName("FileToPrint")
+        If Not xmlNodes Is Nothing Then
+            m_fileName = xmlNodes.Item(0).InnerText
             ' A value starting with "CDATA" loses its first six characters and its last one, e.g.
             ' "CDATA[C:\a.pdf]" (15 chars) gives Mid(s, 7, 8) = "C:\a.pdf".
             If Left(m_fileName, 5) Like "CDATA" Then
                 m_fileName = Mid(m_fileName, 7, Len(m_fileName) - 7)
             End If
         End If
-        yyy = Nothing
+        xmlNodes = Nothing
 
         xmlDoc = Nothing
 
