@@ -165,7 +165,7 @@ ErrHandler:
         If My.Computer.FileSystem.FileExists(sFullPath) = True Then
             myStreamReader = New System.IO.StreamReader(sFullPath)
             iCurrentLine = 6
-            psPageSettings = TryCast(myXmlSerializer.Deserialize(myStreamReader), System.Drawing.Printing.PageSettings)
+            psPageSettings = myXmlSerializer.Deserialize(myStreamReader)
             myStreamReader.Close()
         End If
         FetchPageSettings = psPageSettings
