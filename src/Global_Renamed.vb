@@ -215,11 +215,11 @@ ErrHandler:
     Private Function ConvertToTiff(ByVal myTempPDFFullPath As String) As String
         On Error GoTo ErrHandler
 
-        Dim sAppDataFolder As String = ""
+        Dim sCurrentProfile As String = ""
         ConvertToTiff = ""
-        ' This holds the profile name used as the registry application name for the result,
+        ' The current profile name is the registry application name for the result,
         ' defaulting to "ElnetoSoftware - Outlook".
-        sAppDataFolder = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "ElnetoSoftware - Outlook")
+        sCurrentProfile = GetSetting("ElnetoSoftware", "ElnetoSoftware", "CurrentProfile", "ElnetoSoftware - Outlook")
 
         Dim iCurrentLine As Integer
         iCurrentLine = 2
@@ -277,7 +277,7 @@ ErrHandler:
 
         ' Readers of SavedTIFFilename get the TIFF path on success and the literal "Error" on
         ' failure.
-        SaveSetting(sAppDataFolder, m_section, "SavedTIFFilename", myTiffName)
+        SaveSetting(sCurrentProfile, m_section, "SavedTIFFilename", myTiffName)
 
         Exit Function
 
@@ -286,7 +286,7 @@ ErrHandler:
         Err.Clear()
         If Not myPDFStream Is Nothing Then myPDFStream.Close()
         If Not myTiffStream Is Nothing Then myTiffStream.Close()
-        SaveSetting(sAppDataFolder, m_section, "SavedTIFFilename", "Error")
+        SaveSetting(sCurrentProfile, m_section, "SavedTIFFilename", "Error")
 
     End Function
 
